@@ -173,7 +173,7 @@ Partial Public Class MapView
     Private Sub GetMapPointAdditional(ByVal Vover As Object, ByVal vPtNum As Object, ByVal vAttrib As Object, ByVal vValue As Object)
         ' Example: GetMapPointAdditional|<CEPLAN override number (zero for map feature pts)>|<feature ID number (ptID>|<attribute code>|<value>
         ' Example: GetMapPointAdditional|0|175275|-3|TDXXX,0,2.550930E+005,5.392132E+007,0.000000E+000|0
-        CEPlan1.jsCmd = "GetMapPointAdditional|" & Vover & "|" & vPtNum & "|" & vAttrib & "|0"
+        CEPlan1.jsCmd = "GetMapPointAdditional|" & Vover & "|" & vPtNum & "|" & vAttrib & "|" & vValue
     End Sub
     Private Sub RemovePointNum(ByVal Vover As Object, ByVal vPtNum As Object)
         CEPlan1.jsCmd = "RemovePointNum|" & Vover & "|" & vPtNum
@@ -477,7 +477,7 @@ Partial Public Class MapView
             dataSR.Close()
             response.Close()
             memS.Position = 0
-            Dim result(memS.Length) As Byte
+            Dim result(memS.Length - 1) As Byte
             memS.Read(result, 0, memS.Length)
             Dim f As New FileStream(sFile, FileMode.Create, FileAccess.Write)
             f.Write(result, 0, result.Length)
@@ -496,6 +496,9 @@ Partial Public Class MapView
     Public Function ReZoomToOptimumScale(ByVal dExt As Double) As Boolean
         ' pops the display into an optimum scale
         Dim bRet As Boolean = True
+        Dim x, y As Double
+        bellenoGetMapCentre(x, y)
+        bellenoSetMapCentre(x, y, dExt * (Me.Width - 2) / GPIXS)
         Return bRet
     End Function
     Public Shared Function Sign(ByVal url As String, ByVal keyString As String) As String
@@ -543,7 +546,7 @@ Partial Public Class MapView
         Dim dLat, dLng As Double
         Dim iGoogleLevel As Integer
         Dim dWMSext As Double = 0
-        Dim iRequestMode As Integer = 3
+        Dim iRequestMode As Integer = giWMSmode
         Dim sWMS As String
 
         Dim www0 As String = "your-login"
@@ -903,7 +906,7 @@ Partial Public Class MapView
 
         Dim spt As String = ""
         Try
-            System.IO.Path.GetTempPath()
+            spt = System.IO.Path.GetTempPath()
         Catch
             spt = ""
         End Try
