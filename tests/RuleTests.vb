@@ -1,4 +1,3 @@
-Imports AxCEPLAN1Lib
 Imports Brimeto.BELLENO.Windows
 Imports Microsoft.Win32
 

@@ -73,8 +73,6 @@ Public Class AxCePlan1
     Private mGps() As Double
     Private ReadOnly mLines As New List(Of Double())
     Private mSnapOverlay As Integer = -1
-    Private mTempFolder As String
-    Private mStyleFile As String = ""
 
     Public Property OcxState As AxHost.State
     Public Event MyClick2 As _DCePlan1Events_MyClick2EventHandler
@@ -245,8 +243,6 @@ Public Class AxCePlan1
                 If ov.Closed.Contains(p(0)) AndAlso nodes.Count > 0 Then nodes.Add(nodes(0))
                 Directory.CreateDirectory(TempFolder())
                 File.WriteAllLines(TempFolder() & "\string.dmp", nodes.Select(Function(ft) ft.Id & "," & Num(ft.X) & "," & Num(ft.Y) & "," & Num(ft.Z)))
-            Case 14
-                mStyleFile = v
             Case Is >= 1000
                 Dim ov As Overlay = Layer(n - 1000)
                 Select Case ToInt(v)
@@ -280,8 +276,6 @@ Public Class AxCePlan1
                 Return Num(e(0)) & "," & Num(e(1)) & "," & Num(e(2)) & "," & Num(e(3))
             Case 69
                 If mSnapOverlay >= 0 AndAlso mSnapOverlay < mOverlays.Count Then Return mOverlays(mSnapOverlay).Path
-            Case 73
-                mTempFolder = v & "\temp\fm"
         End Select
         Return ""
     End Function
@@ -388,7 +382,7 @@ Public Class AxCePlan1
 
     ' The temp folder is SetMapSetting2 73's folder, else the registry's cpnpath, followed by \temp\fm.
     Private Function TempFolder() As String
-        If mTempFolder IsNot Nothing Then Return mTempFolder
+        If mSettings2.ContainsKey(73) Then Return mSettings2(73) & "\temp\fm"
         Dim sPath As String = ""
         Dim rk As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\pridevik\Office", False)
         If rk IsNot Nothing Then
@@ -398,12 +392,12 @@ Public Class AxCePlan1
         Return sPath & "\temp\fm"
     End Function
 
-    ' The 1-based line number of "CODE=" in the style file, -1 where it has none.
+    ' The 1-based line number of "CODE=" in the style file (SetMapSetting 14), -1 where it has none.
     Private Function StyleNumber(ByVal code As String) As Integer
         Dim ip As Integer = code.IndexOf("(")
         If ip > 0 Then code = code.Substring(0, ip)
-        If Not File.Exists(mStyleFile) Then Return -1
-        Dim lines() As String = File.ReadAllLines(mStyleFile)
+        If Not mSettings.ContainsKey(14) OrElse Not File.Exists(mSettings(14)) Then Return -1
+        Dim lines() As String = File.ReadAllLines(mSettings(14))
         For i As Integer = 0 To lines.Length - 1
             If lines(i).StartsWith(code.ToUpper & "=") Then Return i + 1
         Next
