@@ -2129,6 +2129,7 @@ Partial Public Class MapView
             gBatchWriter.Close()
 
             gBatchWriter = Nothing
+            giBatchOverlay = -1
             If (pocUtils.pbfilelen(gstrTempBatchFile) <= 0) Then
                 gstrLastErr = "NoBatchData"
                 Return False
@@ -2142,7 +2143,6 @@ Partial Public Class MapView
             If gbDebug Then MsgBox("XYZ:" & gstrTempBatchFile)
             QuickImport(sJOB, gstrTempBatchFile)
             ReApplyStyles(sJOB)
-            giBatchOverlay = -1
             pocUtils.pbFileKill(gstrTempBatchFile, True)
             gstrTempBatchFile = ""
         End If

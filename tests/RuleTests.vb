@@ -87,6 +87,10 @@ Public Class RuleTests
         Assert.Equal("BatchBusy", v.bellenoGetLastError())
         Assert.False(v.bellenoSetBatchMode(False, 0))
         Assert.Equal("NoBatchData", v.bellenoGetLastError())
+        ' The writer is closed, so the batch is over: points go straight to the map and a new batch may start.
+        v.bellenoAddMapPoint(0, 2, 2, 2, 0, "PT")
+        Assert.Equal("PT", v.bellenoGetCodeFromNodeID(0, 2))
+        Assert.True(v.bellenoSetBatchMode(True, 0))
     End Sub
 
     <Fact>
