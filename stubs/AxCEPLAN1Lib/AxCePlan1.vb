@@ -435,17 +435,13 @@ Public Class AxCePlan1
         mView = v
         Invalidate()
     End Sub
-    Private Sub Centre(ByVal x As Double, ByVal y As Double)
-        Dim w As Double = mView(2) - mView(0)
-        Dim h As Double = mView(3) - mView(1)
-        SetView({x - w / 2, y - h / 2, x + w / 2, y + h / 2})
-    End Sub
-    Private Sub Zoom(ByVal dFactor As Double)
-        Dim x As Double = (mView(0) + mView(2)) / 2
-        Dim y As Double = (mView(1) + mView(3)) / 2
+    Private Sub Centre(ByVal x As Double, ByVal y As Double, Optional ByVal dFactor As Double = 1)
         Dim w As Double = (mView(2) - mView(0)) * dFactor
         Dim h As Double = (mView(3) - mView(1)) * dFactor
         SetView({x - w / 2, y - h / 2, x + w / 2, y + h / 2})
+    End Sub
+    Private Sub Zoom(ByVal dFactor As Double)
+        Centre((mView(0) + mView(2)) / 2, (mView(1) + mView(3)) / 2, dFactor)
     End Sub
 
     Private Function ToScreen(ByVal x As Double, ByVal y As Double) As PointF
