@@ -484,6 +484,7 @@ Partial Public Class MapView
             f.Close()
             memS.Close()
         Catch
+            Exit Function
         End Try
 
 
@@ -1790,6 +1791,7 @@ Partial Public Class MapView
 
             CloseFeature(iOver, strFeatureID)
             If giBatchOverlay <> iOver Then bellenoRedraw()
+            bellenoCloseFeature = True
 
 
         End If

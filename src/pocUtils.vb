@@ -9,8 +9,8 @@ Module pocUtils
     ''' to exist.
     ''' </summary>
     Private Declare Function WCE_PlaySound Lib "CoreDll.dll" Alias "PlaySound" (ByVal szSound As String, ByVal hMod As IntPtr, ByVal flags As Integer) As Integer
-    Private Declare Function W32_PlaySound Lib "winmm.dll" Alias "PlaySoundA" (ByVal lpszName As String, ByVal hModule As Long, _
-    ByVal iSuspend As Long) As Long
+    Private Declare Function W32_PlaySound Lib "winmm.dll" Alias "PlaySoundA" (ByVal lpszName As String, ByVal hModule As IntPtr, _
+    ByVal iSuspend As Integer) As Integer
 
     Public Enum enumTrace
         DEBUGMSG
@@ -291,6 +291,7 @@ Module pocUtils
                 msg = "Unable to move:" + CStr(N) + vbCrLf + sSource + vbCrLf + sTarget
                 MsgBox(msg)
             End If
+            Return (False)
         End Try
         Return (True)
     End Function
@@ -337,8 +338,9 @@ Module pocUtils
         Dim strBase As String
         Dim strReturn As String = ""
         strBase = extChange(strFile, "")
+        If strBase = "" Then strBase = strFile
         Do While True
-            strTest = strBase + "(" + CStr(N) + ")." + jext(strFile)
+            strTest = strBase + "(" + CStr(N) + ")" + strFile.Substring(strBase.Length)
             N += 1
             If File.Exists(strTest) = False Then
                 strReturn = strTest
@@ -423,7 +425,9 @@ Module pocUtils
                 sr.Close()
             End If
             strSetting = strSetting.ToUpper
-            N = strSettingText.IndexOf(strSetting + "=")
+            ' CRLF+KEY= on the text prefixed with CRLF finds the key at the start of a line only,
+            ' and the match's index is the key's index in the text itself.
+            N = (vbCrLf + strSettingText).IndexOf(vbCrLf + strSetting + "=")
             If N <> -1 Then
                 'Found So decide what to do
                 Dim M As Integer
@@ -725,7 +729,7 @@ Module pocUtils
             ' An existing value longer than two characters is kept, and False is returned.
             If bAllowOverwrite = False Then
                 sDum = CStr(key.GetValue(sItem))
-                If sDum.Length > 2 Then
+                If Len(sDum) > 2 Then
                     key.Close()
                     key = Nothing
                     Return (False)
@@ -887,7 +891,7 @@ Module pocUtils
         Try
             If (isPC()) Then
                 'SND_FILENAME
-                Call W32_PlaySound(soundFile, 0, &H20000)
+                Call W32_PlaySound(soundFile, IntPtr.Zero, &H20000)
             Else
                 Call WCE_PlaySound(soundFile, IntPtr.Zero, &H20000)
             End If

@@ -41,6 +41,9 @@ Public Class PocUtilsTests
         Assert.Equal("4,5", pocUtils.GetSetting("b", sFile, ln))
         Assert.Equal(3, ln)
         Assert.Equal("", pocUtils.GetSetting("D", sFile))
+        pocUtils.SetSetting("XD", "9", sFile)
+        pocUtils.SetSetting("D", "6", sFile)
+        Assert.Equal({"9", "6"}, {pocUtils.GetSetting("XD", sFile), pocUtils.GetSetting("D", sFile)})
         File.Delete(sFile)
     End Sub
 
@@ -50,5 +53,29 @@ Public Class PocUtilsTests
         Assert.Equal("a,WXY,c", pocUtils.ReplaceFieldex(1, "a,abc,c", "WXYZ", False))
         Assert.Equal("a,WXYZ,c", pocUtils.ReplaceFieldex(1, "a,abc,c", "WXYZ", True))
         Assert.Equal("", pocUtils.ReplaceFieldex(5, "a,abc,c", "X", True))
+    End Sub
+
+    <Fact>
+    Public Sub PbFileMove_reports_a_move_that_throws()
+        Dim sFile As String = Path.GetTempFileName()
+        Assert.Equal("False", pocUtils.pbFileMove(sFile, sFile & "-missing/x.txt"))
+        Assert.True(File.Exists(sFile))
+        File.Delete(sFile)
+    End Sub
+
+    <Fact>
+    Public Sub Mkunique_numbers_a_name_without_extension_in_its_folder()
+        Dim sFile As String = Path.GetTempPath() & "map" & Guid.NewGuid.ToString("N")
+        Assert.Equal(sFile & "(1)", pocUtils.mkunique(sFile))
+        Assert.Equal("C:\maps\map(1).txt", pocUtils.mkunique("C:\maps\map.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub BELLENO_registry_value_is_written_once_when_overwrite_is_barred()
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Brimeto\BELLENO", False)
+        Assert.True(pocUtils.SetBELLENORegistry("TestItem", "abc", False))
+        Assert.False(pocUtils.SetBELLENORegistry("TestItem", "xyz", False))
+        Assert.Equal("abc", pocUtils.GetBELLENORegistry("TestItem"))
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Brimeto\BELLENO", False)
     End Sub
 End Class
