@@ -49,7 +49,7 @@ Partial Public Class MapView
     Const GETSELECTIONEXTENTS As Integer = 56
     Const SETJOBANNOON As Integer = 57
     Const SETSELECTCOLOR As Integer = 59
-    Const SETBKGNDHIGHTLIGHTENT As Integer = 60
+    Const SETBKGNDHIGHLIGHTENT As Integer = 60
     Const SETPENMODEICON As Integer = 61
     Const SETSOFTBUTTONFUNCTION As Integer = 62
     Const PREVENTOVERLAYRELOAD As Integer = 63
@@ -211,9 +211,9 @@ Partial Public Class MapView
         CEPlan1.jsCmd = "AddTextFunc3|" & iOver & "|" & iFunc & "||0|0|0|-16|0|-3|1|0|" & iPtNum
         ReadMapText = jsCmd()
     End Function
-    Private Function GetSnapedToGRP() As String
+    Private Function GetSnappedToGRP() As String
         SetMapSetting2INT(GETSNAPGRP, 0) 'Get the pad JSON
-        GetSnapedToGRP = CEPlan1.jsCmd()
+        GetSnappedToGRP = CEPlan1.jsCmd()
     End Function
     Private Sub mnuWMS_GetMapMasterMap_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuWMS_GetMapMasterMap.Click
         giWMSmode = 1
@@ -505,25 +505,25 @@ Partial Public Class MapView
     Public Shared Function Sign(ByVal url As String, ByVal keyString As String) As String
 
         Dim encoding As New ASCIIEncoding()
-        Dim host As String = keyString.Replace("-", "+").Replace("_", "/")
-        Dim bHostkey As Byte() = Convert.FromBase64String(host)
+        Dim base64Key As String = keyString.Replace("-", "+").Replace("_", "/")
+        Dim keyBytes As Byte() = Convert.FromBase64String(base64Key)
         Dim uri As New Uri(url)
 
         Dim encodedPathAndQueryAsByte As Byte() = encoding.GetBytes(uri.LocalPath + uri.Query)
-        Dim algorithem As New HMACSHA1(bHostkey)
-        Dim HashofURL As Byte() = algorithem.ComputeHash(encodedPathAndQueryAsByte)
+        Dim algorithm As New HMACSHA1(keyBytes)
+        Dim hashOfURL As Byte() = algorithm.ComputeHash(encodedPathAndQueryAsByte)
 
 
-        Dim siganture As String = Convert.ToBase64String(HashofURL).Replace("+", "-").Replace("/", "_")
+        Dim signature As String = Convert.ToBase64String(hashOfURL).Replace("+", "-").Replace("/", "_")
 
-        Dim result As String = uri.Scheme + "://" + uri.Host + uri.LocalPath + uri.Query + "&signature=" + siganture
+        Dim result As String = uri.Scheme + "://" + uri.Host + uri.LocalPath + uri.Query + "&signature=" + signature
 
         Return result
 
     End Function
     Private Function mkGoogleUrl(ByVal dLat As Double, ByVal dLng As Double, ByVal iZoom As Integer, ByVal sMapStyle As String, ByVal iPix As Integer) As String
-        Dim googleSignature As String = "gme-your-client-id"
-        Dim client As String = "REPLACE_WITH_SIGNING_KEY"
+        Dim sClientID As String = "gme-your-client-id"
+        Dim sSigningKey As String = "REPLACE_WITH_SIGNING_KEY"
         Dim sOpts As String
         sOpts = "&mobile=true&sensor=true"
         sOpts = "&mobile=false&sensor=false"
@@ -532,9 +532,9 @@ Partial Public Class MapView
         sUrl = "http://maps.googleapis.com/maps/api/staticmap?size=" & iPix & "x" & iPix & "&center=" & _
                                     dLat.ToString("0.000000") & "," & dLng.ToString("0.000000") & _
                                     "&maptype=" & sMapStyle & "&zoom=" & iZoom & "&format=jpg-baseline" & sOpts & _
-                                    "&client=" & googleSignature
+                                    "&client=" & sClientID
 
-        sUrl = Sign(sUrl, client)
+        sUrl = Sign(sUrl, sSigningKey)
         Return sUrl
 
     End Function
@@ -550,8 +550,8 @@ Partial Public Class MapView
         Dim iRequestMode As Integer = giWMSmode
         Dim sWMS As String
 
-        Dim www0 As String = "your-login"
-        Dim www1 As String = "your-password"
+        Dim sLogin As String = "your-login"
+        Dim sPassword As String = "your-password"
 
         Dim sDemandConfig As String = pocUtils.GetMyDocsFolder & "\DemandConfig.txt"
         If File.Exists(sDemandConfig) Then
@@ -619,7 +619,7 @@ Partial Public Class MapView
                 Do While dWMSext < dDistToRequest
                     dWMSext *= 2
                 Loop
-                bSuccess = getWebFile("http://getmapping.com//IeDirectImage/getmappingwms.aspx?login=" & www0 & "&password=" & www1 & "&country=os" _
+                bSuccess = getWebFile("http://getmapping.com//IeDirectImage/getmappingwms.aspx?login=" & sLogin & "&password=" & sPassword & "&country=os" _
                     & "&VERSION=1.1.1&SERVICE=WMS&REQUEST=GetMap&STYLES=" _
                     & "&FORMAT=image/jpg&SRS=EPSG:27700" _
                     & "&LAYERS=osmastermaptoponew" _
@@ -627,7 +627,7 @@ Partial Public Class MapView
                     & "," & Int(x) + (dWMSext / 2) & "," & Int(y) + (dWMSext / 2) & "&WIDTH=800&HEIGHT=800", sTempFile)   ' returns in KM
             Case 2
                 ' get WMS
-                bSuccess = getWebFile("http://getmapping.com//centredimage.asp?login=" & www0 & "&password=" & www1 _
+                bSuccess = getWebFile("http://getmapping.com//centredimage.asp?login=" & sLogin & "&password=" & sPassword _
                     & "&dataset=MillenniumMap&CentreX=" & Int(x) & "&CentreY=" & Int(y) _
                         & "&Width=800&Height=800&Level=0", sTempFile)   ' returns in KM
                 dWMSext = 200 ' Approx
@@ -662,12 +662,12 @@ Partial Public Class MapView
                 bSuccess = getWebFile(mkGoogleUrl(dLat, dLng, iGoogleLevel, "roadmap", GPIXS), sTempFile)
             Case 5 ' Get the DEMAND WMS server
 
-                Dim sW, sH As Integer
-                sW = Me.Width
-                sH = Me.Height
+                Dim iW, iH As Integer
+                iW = Me.Width
+                iH = Me.Height
 
                 Dim dXRange As Double
-                dXRange = dDistToRequest * sH / sW
+                dXRange = dDistToRequest * iH / iW
 
                 Dim x1, x2, y1, y2 As Double
 
@@ -681,7 +681,7 @@ Partial Public Class MapView
                 sWMS = sWMS.Replace("{LY}", pocUtils.fn(y1, 3))
                 sWMS = sWMS.Replace("{UX}", pocUtils.fn(x2, 3))
                 sWMS = sWMS.Replace("{UY}", pocUtils.fn(y2, 3))
-                sWMS = sWMS.Replace("{PIX}", sH.ToString)
+                sWMS = sWMS.Replace("{PIX}", iH.ToString)
 
                 bSuccess = getWebFile(sWMS, sTempFile)
                 dWMSext = dXRange
@@ -812,9 +812,9 @@ Partial Public Class MapView
             Dim iLen As Long = pocUtils.nef(1, rec)
             Dim lHeaderLen As Long = rec.Length
 
-            Dim lstartpo As Long = iLen * iLayNum + lHeaderLen + 2
+            Dim lStartPos As Long = iLen * iLayNum + lHeaderLen + 2
 
-            sr.BaseStream.Seek(lstartpo, SeekOrigin.Begin)
+            sr.BaseStream.Seek(lStartPos, SeekOrigin.Begin)
             Dim by(lHeaderLen) As Byte
             sr.BaseStream.Read(by, 0, lHeaderLen)
             Dim sDat As String = ""
@@ -840,7 +840,7 @@ Partial Public Class MapView
         If strCode.StartsWith("MM/") And pocUtils.ef(3, strCode, ",") = "255" Then
             Dim lLayNum As Long
             lLayNum = pocUtils.nef(0, strCode.Substring(3))
-            gstrLastBackgroundData = GetMasterMapLayerName(GetSnapedToGRP(), lLayNum)
+            gstrLastBackgroundData = GetMasterMapLayerName(GetSnappedToGRP(), lLayNum)
         End If
         If strCode.IndexOf("(") > -1 Then
             iLinID = pocUtils.nef(1, strCode.Replace("(", ",").Replace(")", ","))
@@ -899,7 +899,7 @@ Partial Public Class MapView
         AddMapPoint(iOver, iPtnum, x, y, z, strCode, iStyle, 0.0)
         AddNewPoint = iPtnum
     End Function
-    Private Sub ValidateOffceRegistry()
+    Private Sub ValidateOfficeRegistry()
         Dim sRegValue As Object
         sRegValue = GetOfficeRegistry("cpnpath")
 
@@ -926,7 +926,7 @@ Partial Public Class MapView
 
     End Sub
     Public Sub bellenoInit()
-        ValidateOffceRegistry()
+        ValidateOfficeRegistry()
         setRedrawCeplan()
         bellenoRedraw()
 
@@ -967,13 +967,13 @@ Partial Public Class MapView
         If gbWebServer Then Exit Sub
         gbRedrawON = bOn
 
-        Dim vSreen As Object
+        Dim vScreen As Object
         If bOn Then
-            vSreen = 1
+            vScreen = 1
         Else
-            vSreen = 0
+            vScreen = 0
         End If
-        SetMapSettingINT(SETREDRAW, vSreen)
+        SetMapSettingINT(SETREDRAW, vScreen)
 
     End Sub
     Public Sub bellenoZoomToOverlay(ByVal iOver As Integer)
@@ -1166,7 +1166,7 @@ Partial Public Class MapView
     End Function
     Public Sub bellenoSetGPS(ByVal x As Double, ByVal y As Double)              ' set gps position
         Dim vTmp As Object
-        Dim dDmandExt As Double = -1
+        Dim dDemandExt As Double = -1
         Dim iOver As Integer = -1
         If giMessageOn > 0 Then
             giMessageOn -= 1
@@ -1183,7 +1183,7 @@ Partial Public Class MapView
         End If
 
         vTmp = x.ToString("0.000") & "," & y.ToString("0.000")
-        If gbAutoDemand And belleno_bCentreOnGPS And x > 0 And y > 0 Then dDmandExt = isAutoRefreshNeeded(x, y, iOver)
+        If gbAutoDemand And belleno_bCentreOnGPS And x > 0 And y > 0 Then dDemandExt = isAutoRefreshNeeded(x, y, iOver)
 
 
         If gbZoomOnNextGPS AndAlso (x > 1 Or y > 1) Then
@@ -1200,10 +1200,10 @@ Partial Public Class MapView
 
 
         SetMapSetting(DRAWHILITEMARK, vTmp)
-        If (dDmandExt > 0) Then
+        If (dDemandExt > 0) Then
             gbSuspendAutoDemand = True
             gdtTurnAutoDemandOn = Now.AddSeconds(20)
-            GoGetWMSmapping(x, y, dDmandExt * 0.9, iOver)
+            GoGetWMSmapping(x, y, dDemandExt * 0.9, iOver)
         End If
 
         gptPrevGPS.x = x
@@ -1280,14 +1280,14 @@ Partial Public Class MapView
         pocUtils.pbFileKill(pocUtils.extChange(sOverlay, "BTB"), False)
         Dim sFiles As String() = Directory.GetFiles(pocUtils.jdn(sOverlay), "*.JOB")
         Dim X, Y As Double
-        Dim sMainJOb As String
+        Dim sMainJob As String
         For Each sJOB As String In sFiles
             If Not (File.Exists(pocUtils.extChange(sJOB, "FIN"))) Then ' only do non finished jobs
                 If GetJobXY(sJOB, X, Y) Then
                     bellenoAddMapPoint(0, iPtNum, X, Y, 0, "JOBCARD")
-                    sMainJOb = pocUtils.jfn(sJOB)
-                    If sMainJOb.IndexOf("~") > 0 Then sMainJOb = pocUtils.ef(0, sMainJOb, "~")
-                    bellenoSetPointAnnotation(0, iPtNum, sMainJOb, False, 0)
+                    sMainJob = pocUtils.jfn(sJOB)
+                    If sMainJob.IndexOf("~") > 0 Then sMainJob = pocUtils.ef(0, sMainJob, "~")
+                    bellenoSetPointAnnotation(0, iPtNum, sMainJob, False, 0)
                     iPtNum += 1
                 End If
             End If
@@ -1421,9 +1421,9 @@ Partial Public Class MapView
         Else
             Dim iSty As Integer
             Dim sSty As String
-            Dim sFunc As String = getStyleFile()
+            Dim sStyleFile As String = getStyleFile()
             iSty = 0
-            sSty = pocUtils.GetSetting(strNewStyle, sFunc, iSty)
+            sSty = pocUtils.GetSetting(strNewStyle, sStyleFile, iSty)
             If sSty = "" Then Return False
 
 
@@ -1496,8 +1496,8 @@ Partial Public Class MapView
             giNextBatchLinearID += 1
             bellenoGetNextLinearID = giNextBatchLinearID
         Else
-            Dim [iN] As Object = iOver
-            SetMapSettingINT(NEXTSTRINGNUMBER, [iN])
+            Dim vOver As Object = iOver
+            SetMapSettingINT(NEXTSTRINGNUMBER, vOver)
             bellenoGetNextLinearID = Val(jsCmd())
             If bellenoGetNextLinearID < 1 Then bellenoGetNextLinearID = 1
 
@@ -1541,9 +1541,9 @@ Partial Public Class MapView
         If sStyle <> "" Then
 
             Dim iStyle As Integer = 0
-            Dim sFunc As String = getStyleFile()
+            Dim sStyleFile As String = getStyleFile()
 
-            Dim sSty As String = pocUtils.GetSetting(sStyle, sFunc, iStyle)
+            Dim sSty As String = pocUtils.GetSetting(sStyle, sStyleFile, iStyle)
             If sSty <> "" Then giTraceStyle = iStyle
         End If
         Refresh()
@@ -1623,10 +1623,10 @@ Partial Public Class MapView
             sLine = sr.ReadLine
             If sLine Is Nothing Then Exit Do
             sID = pocUtils.ef(0, sLine, ":")
-            Dim iover As String = pocUtils.ef(1, sLine, "]")
+            Dim sOver As String = pocUtils.ef(1, sLine, "]")
             ReDim Preserve ptidList(iList + 1)
             ptidList(iList).iPtID = Val(sID)
-            ptidList(iList).iOver = Val(iover)
+            ptidList(iList).iOver = Val(sOver)
             iList += 1
 
 
@@ -1756,8 +1756,8 @@ Partial Public Class MapView
         sType = Me.bellenoGetFeatureClassType(GetFeatureClass(strFeatureID))
 
         If sType = "S" Or sType = "A" Then
-            Dim vzz As Object = strFeatureID & "," & iOver.ToString
-            SetMapSetting(DUMPSTRING, vzz)
+            Dim vSetTo As Object = strFeatureID & "," & iOver.ToString
+            SetMapSetting(DUMPSTRING, vSetTo)
             iNumPts = LoadDumpedStringintoArray(ptNodeArray, ptNodeIDArray, bIsClosed)
             If iNumPts <= 0 Then Return False
 
@@ -2018,8 +2018,8 @@ Partial Public Class MapView
 
     End Function
     Public Sub bellenoSetBkgndHighlight(ByVal iOver As Integer, ByVal sSearchString As String)
-        Dim iSearch As String = iOver.ToString & "," & sSearchString
-        SetMapSetting2(SETBKGNDHIGHTLIGHTENT, iSearch)
+        Dim sSetTo As String = iOver.ToString & "," & sSearchString
+        SetMapSetting2(SETBKGNDHIGHLIGHTENT, sSetTo)
 
         If sSearchString = "" Then bellenoRedraw() ' clear past highlight
     End Sub
@@ -2272,8 +2272,8 @@ Partial Public Class MapView
     End Function
     Public Function bellenoGetFullOverlayList() As List(Of String)
         Dim bVis As Boolean = False
-        Dim ipixThick As Double = 0
-        Dim dTopOfMap As Double = 0
+        Dim dMaxView As Double = 0
+        Dim dMinView As Double = 0
         Dim bSnap As Boolean = False
         bellenoGetFullOverlayList = New List(Of String)
         Dim strOver As String = ""
@@ -2282,8 +2282,8 @@ Partial Public Class MapView
         Dim iCnt As Integer = GetMapSettingLong(GETOVERCOUNT)
 
         For i As Integer = 0 To iCnt - 1
-            If GetFullOverlayInfoAtIndex(i, strOver, bVis, dTopOfMap, ipixThick, bSnap) Then
-                bellenoGetFullOverlayList.Add(strOver & "," & IIf(bVis, "1", "0") & "," & dTopOfMap & "," & ipixThick & "," & IIf(bSnap, "1", "0"))
+            If GetFullOverlayInfoAtIndex(i, strOver, bVis, dMinView, dMaxView, bSnap) Then
+                bellenoGetFullOverlayList.Add(strOver & "," & IIf(bVis, "1", "0") & "," & dMinView & "," & dMaxView & "," & IIf(bSnap, "1", "0"))
             End If
 
         Next
