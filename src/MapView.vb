@@ -1958,7 +1958,7 @@ Partial Public Class MapView
         Dim vTmp As Object
         If iCol >= 0 Then
             vTmp = iCol
-            SetMapSetting2INT(59, vTmp)
+            SetMapSetting2INT(SETSELECTCOLOR, vTmp)
         End If
 
         If bHighlightAllNodes Then
