@@ -136,13 +136,10 @@ Partial Public Class MapView
         CEPlan1.jsCmd = "SetMapSetting2|" & iSetWhat & "|INT|" & vSetTo
     End Sub
     Private Sub dLineEx(ByVal x1 As Object, ByVal y1 As Object, ByVal x2 As Object, ByVal y2 As Object, ByVal vStyle As Object)
-        Dim s As String = "dLineEx|" & x1 & "|" & y1 & "|" & x2 & "|" & y2 & "|" & vStyle
-        CEPlan1.jsCmd = s
+        CEPlan1.jsCmd = "dLineEx|" & x1 & "|" & y1 & "|" & x2 & "|" & y2 & "|" & vStyle
     End Sub
     Private Function jsCmd() As String  ' get a return value
-        Dim s As String
-        s = CEPlan1.jsCmd
-        Return s
+        Return CEPlan1.jsCmd
     End Function
     Private Sub SetjsCmd(ByVal s As String)
         CEPlan1.jsCmd = s
@@ -152,8 +149,7 @@ Partial Public Class MapView
         Return s
     End Function
     Private Sub AddMapPoint(ByVal Vover As Object, ByVal vPtNum As Object, ByVal vEast As Object, ByVal vNorth As Object, ByVal vlevel As Object, ByVal vCode As Object, ByVal vStyle As Object, ByVal vSize As Object)
-        Dim s As String = "AddMapPoint|" & Vover & "|" & vPtNum & "|" & vEast & "|" & vNorth & "|" & "0" & "|" & vCode & "|" & vStyle & "|0.0|"
-        CEPlan1.jsCmd = s
+        CEPlan1.jsCmd = "AddMapPoint|" & Vover & "|" & vPtNum & "|" & vEast & "|" & vNorth & "|" & "0" & "|" & vCode & "|" & vStyle & "|0.0|"
     End Sub
     Private Sub Redraw()
         CEPlan1.Redraw()
@@ -185,8 +181,7 @@ Partial Public Class MapView
         CEPlan1.Refresh()
     End Sub
     Private Function GetMapSettingLong(ByVal iGet As Integer) As Integer
-        Dim i As Integer = CEPlan1.GetMapSettingLong(iGet)
-        Return i
+        Return CEPlan1.GetMapSettingLong(iGet)
     End Function
     Private Sub dlgShowOvrManager()
         CEPlan1.dlgShowOvrManager()
@@ -290,9 +285,6 @@ Partial Public Class MapView
 
     End Sub
     Private Sub ValidateStyleFile(ByVal sStyleFile As String)
-        Dim sSty As String
-        Dim lines() As String
-        Dim sReplacement As String
 
     End Sub
     Private Sub setRedrawCeplan()
@@ -447,11 +439,10 @@ Partial Public Class MapView
 
     End Sub
     Public Function getWebFile(ByVal sUrl As String, ByVal strTarget As String) As Boolean
-        Dim sReq As String = sUrl
         getWebFile = False
         pocUtils.WriteSingleLineFile(gstrTemp & "\gReq.txt", sUrl, False)
 
-        Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(sReq)
+        Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(sUrl)
         Dim response As System.Net.WebResponse
         Dim dataSR As Stream
         Dim sFile As String
@@ -496,11 +487,10 @@ Partial Public Class MapView
     End Function
     Public Function ReZoomToOptimumScale(ByVal dExt As Double) As Boolean
         ' pops the display into an optimum scale
-        Dim bRet As Boolean = True
         Dim x, y As Double
         bellenoGetMapCentre(x, y)
         bellenoSetMapCentre(x, y, dExt * (Me.Width - 2) / GPIXS)
-        Return bRet
+        Return True
     End Function
     Public Shared Function Sign(ByVal url As String, ByVal keyString As String) As String
 
@@ -563,7 +553,7 @@ Partial Public Class MapView
         Dim bExtendForATP As Boolean = False
         If dDistToRequest < 0 Then
             dExt = GetMapDistAcrossScreen()
-            dDistToRequest = dExt / pocUtils.PBdbl(CStr(Me.Width - 2)) * GPIXS ' MUST tarrget the center of the screen*
+            dDistToRequest = dExt / (Me.Width - 2) * GPIXS ' MUST tarrget the center of the screen*
             dDistToRequest *= 0.9 'Reduce this to try neutralise the refresh search effect which swiches at 20% of extents passed
             bExtendForATP = True
 
@@ -1238,13 +1228,11 @@ Partial Public Class MapView
     Private Function GetJobXY(ByVal sJOB As String, ByRef X As Double, ByRef Y As Double) As Boolean
         Dim sRec As String
         Dim sLL As String = ""
-        Dim sStartPtRec As String
         Dim dLat, dLng As Double
         Dim sr As New StreamReader(sJOB)
         Do
             sRec = sr.ReadLine
             If sRec Is Nothing Then Exit Do
-            If sRec.StartsWith(" DB") Then sStartPtRec = sRec
             If sRec.StartsWith("$GPS") Then
                 'Example: $GPS,JOBCARD,RAW GPS,1262283138,2010,1,1,0,2,36,2.390821277322E+001,50.000,-7.000,0.000
                 'Get the raw latitude and longitude in TGL 83 Datum
@@ -1779,8 +1767,6 @@ Partial Public Class MapView
         Return True
     End Function
     Public Function bellenoCloseFeature(ByVal iOver As Integer, ByVal strFeatureID As String) As Boolean
-        Dim sRec As String = ""
-
         Dim sType As String
 
         strFeatureID = EnsureGotFullFeatureID(iOver, strFeatureID)
@@ -1823,9 +1809,6 @@ Partial Public Class MapView
         bellenoSetSelected = True
     End Function
     Public Function bellenoRemoveLinearFeature(ByVal iOver As Integer, ByVal strFeatureID As String) As Boolean
-        Dim sRec As String
-        Dim iType As Integer = 0
-
         strFeatureID = EnsureGotFullFeatureID(iOver, strFeatureID)
 
         Dim sType As String = bellenoGetFeatureClassType(strFeatureID)
@@ -1879,13 +1862,11 @@ Partial Public Class MapView
 
     End Sub
     Public Sub bellenoSetOverlayVisible(ByVal iOver As Integer, ByVal bVis As Boolean)
-        Dim i As Integer
         Dim vTmp As Object
         If bVis Then vTmp = 1 Else vTmp = 2
         SetMapSettingINT(SETOVERLAYSTATUS + iOver, vTmp)
     End Sub
     Public Sub bellenoSetOverlayAnnotate(ByVal iOver As Integer, ByVal bAnno As Boolean)
-        Dim i As Integer
         Dim vTmp As Object
         If bAnno Then vTmp = 9 Else vTmp = 8
         SetMapSettingINT(SETOVERLAYSTATUS + iOver, vTmp)
