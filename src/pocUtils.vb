@@ -78,7 +78,6 @@ Module pocUtils
     ''' </summary>
     Public Sub SelectResources()
         Dim s As String
-        Dim i As Int32
         s = "QVGA"
         If isVGA() = True Then
             s = "VGA"
@@ -105,7 +104,6 @@ Module pocUtils
         ' Filename WITHOUT path including extension
         Dim N As Integer
         Dim S As String
-        Dim Returnvalue As String
         ' With no backslash, LastIndexOf gives -1 and the whole string is returned.
         N = sFile.LastIndexOf("\")
         S = sFile.Substring(N + 1)
@@ -124,7 +122,6 @@ Module pocUtils
     End Function
     Public Function jext(ByVal strFile As String) As String
         ' Extension only, without the dot
-        Dim N As Integer
         Dim e As Integer
         Dim Returnvalue As String = ""
         e = InStrRev(strFile, ".")
@@ -162,18 +159,15 @@ Module pocUtils
     ''' Val takes the leading number with '.' as the decimal point, so "12.5m" gives 12.5.
     ''' </summary>
     Public Function PBdbl(ByVal s As String) As Double
-        Dim x As Exception
         Try
             PBdbl = Val(s)
         Catch ex As Exception
-            x = ex
             PBdbl = 0
         End Try
     End Function
     Public Function pbFileKill(ByVal sFile As String, Optional ByVal bQuiet As Boolean = False) As Boolean
         Dim N As Integer = 0
         Dim msg As String
-        Dim x As Exception
         Try
             ' A file that isn't there counts as deleted.
             If File.Exists(sFile) = False Then
@@ -191,7 +185,6 @@ Module pocUtils
             N = 3
             Return (True)
         Catch ex As Exception
-            x = ex
             If bQuiet = False Then
                 msg = "Unable to del:" + CStr(N) + Microsoft.VisualBasic.vbCrLf + sFile
 
@@ -226,12 +219,10 @@ Module pocUtils
     End Function
 
     Public Function pbKillFolder(ByVal strFolder As String) As Boolean
-        Dim x As Exception
         Try
             ' Deletes recursively. Returns False on any error, including a missing folder.
             Directory.Delete(strFolder, True)
         Catch ex As Exception
-            x = ex
             Return (False)
         End Try
         Return (True)
@@ -239,7 +230,6 @@ Module pocUtils
 
 
     Public Function pbmkDir(ByVal sFolder As String) As Boolean
-        Dim x As Exception
         If Directory.Exists(sFolder) = True Then
             Return (True)
         End If
@@ -247,7 +237,6 @@ Module pocUtils
             ' Creates any missing parent folders too.
             Directory.CreateDirectory(sFolder)
         Catch ex As Exception
-            x = ex
             Return (False)
         End Try
         Return (True)
@@ -267,7 +256,6 @@ Module pocUtils
     Public Function pbFileMove(ByVal sSource As String, ByVal sTarget As String) As String
         Dim msg As String
         Dim N As Integer = 0
-        Dim x As Exception
         Try
             If File.Exists(sSource) = False Then
                 Return (False)
@@ -286,7 +274,6 @@ Module pocUtils
             File.Move(sSource, sTarget)
             N = 4
         Catch ex As Exception
-            x = ex
             If gbQuiet = False Then
                 msg = "Unable to move:" + CStr(N) + vbCrLf + sSource + vbCrLf + sTarget
                 MsgBox(msg)
@@ -299,7 +286,6 @@ Module pocUtils
     Public Function pbFileCopy(ByVal sSource As String, ByVal sTarget As String) As Boolean
         Dim msg As String
         Dim N As Integer = 0
-        Dim x As Exception
         Try
             If File.Exists(sSource) = False Then
                 Return (False)
@@ -396,12 +382,12 @@ Module pocUtils
         Return (Format(Now.Day, "00") + MonthName(Now.Month) + CStr(Now.Year))
     End Function
     Public Function fn(ByVal d As Double, Optional ByVal iDPs As Integer = 3) As String
-        Dim Masc As String = "0.000"
+        Dim strMask As String = "0.000"
         Dim strReturn As String
         If iDPs <> 3 Then
-            Masc = "0." + New String("0"c, iDPs)
+            strMask = "0." + New String("0"c, iDPs)
         End If
-        strReturn = Format(d, Masc)
+        strReturn = Format(d, strMask)
         ' Format follows the current culture, and the mask has no grouping, so the only comma
         ' possible is a decimal one. fn(3.14159) gives "3.142", and fn(2.5,1) gives "2.5".
         strReturn = strReturn.Replace(",", ".")
@@ -513,10 +499,6 @@ Module pocUtils
     Public Function GetConfigSetting(ByVal sSetting As String) As String
         Dim strFile As String
         Dim strFolder As String
-        Dim sr As StreamReader
-        Dim Duh As String = ""
-        Dim N As Integer
-        Dim para As Boolean = False
         strFolder = GetMyDocsFolder()
         If strFolder = "" Then Return ("")
         strFile = strFolder + "\iCaptureConfig.txt"
@@ -819,7 +801,7 @@ Module pocUtils
 
     Public Function ReadCompleteFile(ByVal sFile As String) As String
 
-        Dim Sing As String
+        Dim sText As String
         Dim sr As StreamReader
 
         ' A missing file, an unreadable file and an empty file all give "".
@@ -832,20 +814,20 @@ Module pocUtils
 
             Return ("")
         End Try
-        Sing = sr.ReadToEnd
+        sText = sr.ReadToEnd
 
         sr.Close()
 
 
         sr = Nothing
 
-        Return (Sing)
+        Return (sText)
 
     End Function
 
     Public Function ReadCompleteBinaryFile(ByVal sFile As String) As String
 
-        Dim Sing As String = ""
+        Dim sText As String = ""
         Dim I As Int32
         Dim Array() As Byte
         Dim sr As StreamReader
@@ -855,8 +837,8 @@ Module pocUtils
 
         Catch
             If (Not gbQuiet) Then MsgBox("ReadCompleteFile:" + sFile)
-            Sing = ""
-            Return (Sing)
+            sText = ""
+            Return (sText)
         End Try
         ' Raw bytes come from BaseStream with no decoding. Chr maps bytes 128 to 255 through the
         ' ANSI code page.
@@ -865,7 +847,7 @@ Module pocUtils
             ReDim Array(I)
             sr.BaseStream.Read(Array, 0, I)
             For x As Int32 = 0 To I - 1
-                Sing &= Chr(Array(x))
+                sText &= Chr(Array(x))
             Next
         End If
 
@@ -873,7 +855,7 @@ Module pocUtils
 
         sr = Nothing
 
-        Return (Sing)
+        Return (sText)
 
     End Function
 
