@@ -1,10 +1,10 @@
 Imports AxCEPLAN1Lib
 Imports Brimeto.BELLENO.Windows
 
-' One test a job of shared/JOBS.md, through MapView's public calls as a host makes them.
-Public Class JobTests
+' One test for each thing a host does with MapView, through its public calls as a host makes them.
+Public Class MapViewTests
     <Fact>
-    Public Sub Job01_StartUp_sets_the_folders_and_styles_and_redraws()
+    Public Sub StartUp_sets_the_folders_and_styles_and_redraws()
         Dim sDir As String = Path.Combine(Path.GetTempPath(), "mapview-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(sDir & "/req")
         File.WriteAllText(sDir & "/req/STYLE.txt", "PT=P,1,255,0" & vbCrLf & "'FONTLIST Arial,Courier" & vbCrLf)
@@ -39,7 +39,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job02_Overlays_are_set_listed_shown_and_removed()
+    Public Sub Overlays_are_set_listed_shown_and_removed()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         v.bellenoSetOverlay(1, sDir & "\base.GRP", False, 10, 5000)
@@ -71,7 +71,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job03_ProjectOverview_marks_each_unfinished_job()
+    Public Sub ProjectOverview_marks_each_unfinished_job()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Directory.CreateDirectory(sDir & "/jobs")
@@ -99,7 +99,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job04_Import_loads_a_csv_a_batch_and_reloads_a_job()
+    Public Sub Import_loads_a_csv_a_batch_and_reloads_a_job()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         File.WriteAllText(sDir & "/pts.csv", "1,10,20,0,PT" & vbCrLf & "2,30,40,0,S(1)" & vbCrLf & "3,60,80,0,S(1)" & vbCrLf)
@@ -135,7 +135,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job05_Points_are_added_moved_restyled_and_deleted()
+    Public Sub Points_are_added_moved_restyled_and_deleted()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Assert.Equal(1, v.bellenoAddMapPoint(0, 0, 100, 200, 0, "PT"))
@@ -161,7 +161,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job06_LinearFeatures_measure_close_dump_and_remove()
+    Public Sub LinearFeatures_measure_close_dump_and_remove()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Dim iLin As Integer = v.bellenoGetNextLinearID(0)
@@ -201,7 +201,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job07_FeatureClasses_are_kept_in_the_style_file()
+    Public Sub FeatureClasses_are_kept_in_the_style_file()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Dim iRedraws As Integer = 0
@@ -221,7 +221,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job08_Annotation_is_set_read_and_cleared()
+    Public Sub Annotation_is_set_read_and_cleared()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         v.bellenoAddMapPoint(0, 1, 10, 10, 0, "PT")
@@ -244,7 +244,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job09_View_zooms_centres_and_goes_back()
+    Public Sub View_zooms_centres_and_goes_back()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Dim iRedraws As Integer = 0
@@ -283,7 +283,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job10_Selection_of_one_and_many_features()
+    Public Sub Selection_of_one_and_many_features()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         v.bellenoAddMapPoint(0, 1, 10, 10, 0, "PT")
@@ -316,7 +316,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job11_BackgroundSearch_finds_a_name_in_the_overlay_gazetteer()
+    Public Sub BackgroundSearch_finds_a_name_in_the_overlay_gazetteer()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         v.bellenoSetOverlay(1, sDir & "\bk.GRP", False, 0, 100000)
@@ -331,7 +331,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job12_MapClick_reports_the_feature()
+    Public Sub MapClick_reports_the_feature()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Dim got As String = ""
@@ -344,7 +344,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job13_ControlMessages_are_handled_or_passed_on()
+    Public Sub ControlMessages_are_handled_or_passed_on()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Dim ax As AxCePlan1 = v.CEPlan1
@@ -371,7 +371,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job14_GPS_marks_and_follows_the_position()
+    Public Sub GPS_marks_and_follows_the_position()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         v.bellenoGPSIcon(2)
@@ -389,7 +389,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job15_DemandMapping_asks_the_chosen_source()
+    Public Sub DemandMapping_asks_the_chosen_source()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         v.bellenoSetOverlay(1, sDir & "\DEMAND.GRP", False, 0, 100000)
@@ -422,7 +422,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job16_TracePolygon_is_drawn_over_the_map_until_cleared()
+    Public Sub TracePolygon_is_drawn_over_the_map_until_cleared()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Dim pts() As MapView.pt3d = {New MapView.pt3d With {.x = 100, .y = 100}, New MapView.pt3d With {.x = 900, .y = 100}, New MapView.pt3d With {.x = 900, .y = 900}}
@@ -438,7 +438,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job17_DisplaySettings_reach_the_control()
+    Public Sub DisplaySettings_reach_the_control()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Dim ax As AxCePlan1 = v.CEPlan1
@@ -460,7 +460,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job18_LastError_tells_why_a_batch_failed()
+    Public Sub LastError_tells_why_a_batch_failed()
         Dim sDir As String = Nothing
         Dim v As MapView = StartView(sDir)
         Assert.Equal("", v.bellenoGetLastError())
