@@ -980,7 +980,7 @@ Partial Public Class MapView
         GetLINEARExtents = jsCmd()
     End Function
     Private Function GetFullFeatureID(ByVal iOver As Integer, ByVal iFeatureID As Integer) As String
-        GetExtendedFeatInfo(iOver + SETOVERLAYSTATUS, iFeatureID)
+        GetExtendedFeatInfo(iOver + 1000, iFeatureID)
         Dim sFeatInfo As String = jsCmd()
         If sFeatInfo = "" Then Return ""
         GetFullFeatureID = pocUtils.ef(6, sFeatInfo, ",")
